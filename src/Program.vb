@@ -169,16 +169,17 @@ Friend Module Program
     End Sub
 
     ''' <summary>
-    ''' Quotes are escaped with a backslash, then the value is wrapped if it has a space or quote.
-    ''' For example, my "x" becomes "my \"x\"".
+    ''' Quotes are escaped with a backslash, and backslashes right before a quote are doubled, then
+    ''' the value is wrapped if it has a space or quote, doubling its trailing backslashes.
+    ''' For example, my "x" becomes "my \"x\"" and C:\My Dir\ becomes "C:\My Dir\\".
     ''' </summary>
     Private Function QuoteArgument(value As String) As String
         If value.Contains(""""c) Then
-            value = value.Replace("""", "\""")
+            value = Text.RegularExpressions.Regex.Replace(value, "(\\*)""", "$1$1\""")
         End If
 
         If value.Contains(" "c) OrElse value.Contains(""""c) Then
-            Return """" & value & """"
+            Return """" & value & New String("\"c, value.Length - value.TrimEnd("\"c).Length) & """"
         End If
 
         Return value

@@ -10,14 +10,14 @@ Public Class BootstrapperTests
 
     <Fact>
     Public Sub StartsSetupInANewFolderWithTheArgumentsForwarded()
-        Dim result = Run(Bootstrapper("standin"), "/quiet", "C:\Program Files\Acme", "--print-metadata", "say ""hi""")
+        Dim result = Run(Bootstrapper("standin"), "/quiet", "C:\Program Files\Acme\", "--print-metadata", "say ""hi""")
 
         Assert.Equal(0, result.ExitCode)
         Dim folder As String = Assert.Single(Directory.GetDirectories(Path.Combine(result.Temp, "SingleExeBootstrapper")))
         Assert.Matches("^[0-9a-f]{32}$", Path.GetFileName(folder))
         Dim log As String() = WaitForLog(Path.Combine(folder, "setup.log"))
         Assert.Equal($"Working folder: {folder}", log(0))
-        Assert.Equal({"/quiet", "C:\Program Files\Acme", "say ""hi"""},
+        Assert.Equal({"/quiet", "C:\Program Files\Acme\", "say ""hi"""},
                      log.Where(Function(line) line.StartsWith("Argument: ")).Select(Function(line) line.Substring(10)))
         Assert.Contains("File: package.msi", log)
     End Sub
