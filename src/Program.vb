@@ -53,10 +53,10 @@ Friend Module Program
                         Throw New InvalidOperationException("Kunne ikke starte setup.exe.")
                     End If
                 End Using
-            Catch exReal As Win32Exception
+            Catch ex As Win32Exception
                 ' The Win32Exception is kept as the inner exception. Only this message reaches the
                 ' console through the outer catch.
-                Throw New InvalidOperationException(BuildLaunchErrorMessage(setupPath, exReal), exReal)
+                Throw New InvalidOperationException(BuildLaunchErrorMessage(setupPath, ex), ex)
             End Try
 
             Return 0
